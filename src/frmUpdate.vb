@@ -53,6 +53,7 @@ Public Class frmUpdate
                     vValue = Mid(vValue, InStr(vValue, vbNewLine) + 2)
                     vStr1 = Trim(Strings.Left(vStr, InStr(vStr, " ") - 1))
                     vStr2 = Trim(Mid(vStr, InStr(vStr, " ") + 1))
+                    If i > UBound(vfName1) Then ReDim Preserve vfName1(i), vfinfo1(i)
                     vfName1(i) = LCase(vStr1)
                     vfinfo1(i) = LCase(vStr2)
                     i = i + 1
@@ -113,6 +114,7 @@ ErrorPass:
         '#########################################################################
         sUrl = "exam/updatelist.aspx"
         vStr3 = webC.DownloadString(phttpAdd & sUrl)
+        webC.Dispose()
         If vStr3 = "" Then
             Return False
         End If
@@ -139,6 +141,7 @@ ErrorPass:
                     If Not IsInAppFolder(vStr1) Then
                         Return False
                     End If
+                    If i > UBound(vfName2) Then ReDim Preserve vfName2(i), vfinfo2(i)
                     vfName2(i) = LCase(vStr1)
                     vfinfo2(i) = LCase(vStr2)
                     i = i + 1
@@ -158,6 +161,7 @@ ErrorPass:
         'ErrorPass
         '#########################################################################
 Error_pass:
+        webC.Dispose()
         Return False
         '#########################################################################
     End Function
@@ -179,6 +183,7 @@ Error_pass:
         '#########################################################################
         '리스트를 비교 업데이트 할 파일 리스트를 만든다.
         '#########################################################################
+        ReDim vfDown(ni)
         '최신본이 없으면 다 다운로드 할 파일 리스트 구성
         If mi < 1 Then
             ci = ni
@@ -293,9 +298,15 @@ Error_pass:
     End Function
     Private Sub FileDownloadComplete(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
         '이제 한 파일 다운로드 완료 됨
-        '여기서는 화면에 다운로드 체크 화면만 표시하자
+        '여기서는 화면에 다운로드 체크 화면을 표시하자
         With lstDown
-            .Items.Add(vfDown(vPackDownN) + " file update completed")
+            If e.Error Is Nothing Then
+                .Items.Add(vfDown(vPackDownN) + " file update completed")
+            Else
+                '실패한 파일은 정보를 비워 기록해 다음에 다시 받는다
+                .Items.Add(vfDown(vPackDownN) + " file update failed")
+                vfinfo2(Array.IndexOf(vfName2, vfDown(vPackDownN))) = ""
+            End If
             .SelectedIndex = .Items.Count - 1
         End With
         vPackDownN = vPackDownN + 1

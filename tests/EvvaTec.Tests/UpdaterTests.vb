@@ -77,6 +77,17 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub UpdateFetchesAFailedFileAgainOnTheNextRun()
+        Serve("two.txt", recent)
+        Directory.CreateDirectory(Path.Combine(app, "two.txt"))
+        Assert.True(Run(60))
+        Directory.Delete(Path.Combine(app, "two.txt"))
+        Assert.True(Run(60))
+        Assert.Equal(File.ReadAllBytes(Path.Combine(served, "two.txt")), File.ReadAllBytes(Path.Combine(app, "two.txt")))
+        Assert.Equal(Entry("two.txt", recent), File.ReadAllText(updateInc))
+    End Sub
+
+    <Fact>
     Public Sub CheckFetchesOnlyWhatIsNewerThanUpdateInc()
         Dim inc As String = Entry("a.dll", recent) & Entry("b.dll", recent) & Entry("c.dll", recent) & Entry("d.dll", recent) & "f.dll " & vbCrLf
         File.WriteAllText(updateInc, inc)
