@@ -40,12 +40,10 @@ Public Class frmUpdate
         Dim vStr As String
         Dim vStr1 As String
         Dim vStr2 As String
-        Dim vData As String
         If System.IO.File.Exists(My.Application.Info.DirectoryPath & "\" & vUpdateName) = True Then
             vValue = System.IO.File.ReadAllText(My.Application.Info.DirectoryPath & "\" & vUpdateName)
             If vValue <> "" Then
                 vValue = vValue & vbNewLine
-                vData = ""
                 i = 0
                 Do Until vValue = ""
                     vStr = Strings.Left(vValue, InStr(vValue, vbNewLine) - 1)
@@ -102,7 +100,6 @@ ErrorPass:
     End Sub
     Private Function GetList() As Boolean
         Dim i As Integer
-        Dim vData As String
         Dim vStr1 As String
         Dim vStr2 As String
         Dim vStr3 As String
@@ -130,7 +127,6 @@ ErrorPass:
                 '#########################################################################
                 '이제 배열에 집어 넣자
                 '#########################################################################
-                vData = ""
                 i = 0
                 Do Until vStr3 = ""
                     vStr2 = Strings.Left(vStr3, InStr(vStr3, vbNewLine) - 1)
