@@ -174,7 +174,7 @@ Error_pass:
         Dim vStr2 As String
         Dim vStr3 As String
         Dim vStr4 As String
-        Dim Chk22 As Integer
+        Dim vMatch As Integer
         On Error GoTo Error_pass
         '#########################################################################
         '리스트를 비교 업데이트 할 파일 리스트를 만든다.
@@ -191,7 +191,7 @@ Error_pass:
         '리스트를 구성
         sV = 0
         For k = 0 To ni - 1
-            Chk22 = 0
+            vMatch = 0
             For ss = 0 To mi - 1
                 If vfName2(k) = vfName1(ss) Then
                     If vfinfo2(k) <> "" And vfinfo1(ss) <> "" Then
@@ -211,33 +211,33 @@ Error_pass:
                         If DateDiff(DateInterval.Day, CDate(vStr3), CDate(vStr4)) > 0 Then
                             vfDown(sV) = vfName2(k)
                             sV = sV + 1
-                            Chk22 = 1
+                            vMatch = 1
                             Exit For
                         ElseIf DateDiff(DateInterval.Day, CDate(vStr3), CDate(vStr4)) = 0 Then
                             If Val(vStr2) < Val(vData) Then
                                 vfDown(sV) = vfName2(k)
                                 sV = sV + 1
-                                Chk22 = 1
+                                vMatch = 1
                                 Exit For
                             Else
-                                Chk22 = 2
+                                vMatch = 2
                             End If
                         Else
-                            Chk22 = 2
+                            vMatch = 2
                         End If
                     Else
                         If vfinfo2(k) <> "" Then
                             vfDown(sV) = vfName2(k)
                             sV = sV + 1
-                            Chk22 = 1
+                            vMatch = 1
                             Exit For
                         Else
-                            Chk22 = 2
+                            vMatch = 2
                         End If
                     End If
                 End If
             Next ss
-            If Chk22 = Nothing Then
+            If vMatch = 0 Then
                 vfDown(sV) = vfName2(k)
                 sV = sV + 1
             End If
