@@ -257,7 +257,7 @@ Error_pass:
     Private Function UpdateFile() As Boolean
         Dim j As Integer
         Dim sDownUrl As String
-        Dim uULRDown As Uri
+        Dim uDownUrl As Uri
         On Error Resume Next
         '이벤트 적용
         AddHandler web.DownloadFileCompleted, AddressOf FileDownloadComplete
@@ -286,8 +286,8 @@ Error_pass:
             pbarEx2.Value = 0
             System.Windows.Forms.Application.DoEvents()
             sDownUrl = "update/" & vfDown(j)
-            uULRDown = New Uri(phttpAdd & sDownUrl)
-            web.DownloadFileAsync(uULRDown, My.Application.Info.DirectoryPath & "\" & vfDown(j))
+            uDownUrl = New Uri(phttpAdd & sDownUrl)
+            web.DownloadFileAsync(uDownUrl, My.Application.Info.DirectoryPath & "\" & vfDown(j))
             Exit For
         Next j
         Return True
@@ -366,11 +366,11 @@ Error_pass:
         Me.Close()
     End Sub
     Private Sub timDownGap_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles timDownGap.Tick
-        Dim uULRDown As Uri
+        Dim uDownUrl As Uri
         Dim sDownUrl As String
         timDownGap.Enabled = False
         sDownUrl = "update/" & vfDown(vPackDownN)
-        uULRDown = New Uri(phttpAdd & sDownUrl)
-        web.DownloadFileAsync(uULRDown, My.Application.Info.DirectoryPath & "\" & vfDown(vPackDownN))
+        uDownUrl = New Uri(phttpAdd & sDownUrl)
+        web.DownloadFileAsync(uDownUrl, My.Application.Info.DirectoryPath & "\" & vfDown(vPackDownN))
     End Sub
 End Class
