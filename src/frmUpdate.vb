@@ -262,7 +262,7 @@ Error_pass:
         '이벤트 적용
         AddHandler web.DownloadFileCompleted, AddressOf FileDownloadComplete
         AddHandler web.DownloadProgressChanged, AddressOf FileDownloadProgress
-        lblUpdate.Text = CStr(ci) & " files update count finded"
+        lblUpdate.Text = ci & " files update count finded"
         pbarEx.Maximum = ci
         pbarEx.Value = 0
         If ci < 1 Then
